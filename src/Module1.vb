@@ -80,6 +80,45 @@ Module Module1 'module 类似静态类
         End Try
     End Function
 
+    ''' <summary>
+    ''' A UTF-8 file, one "字：釋義" entry a line, keyed by the text before the first "：". Lines
+    ''' without one are skipped, and a repeated headword keeps its first entry.
+    ''' </summary>
+    Function ReadTxtFromResources(ByVal t As Integer) As Boolean
+        Try
+            For Each line As String In File.ReadAllLines(DataDir & FilePath(t), Encoding.UTF8)
+                Dim k As Integer = line.IndexOf("：")
+                If k > 0 AndAlso Not ZiDian(t).ContainsKey(line.Substring(0, k)) Then ZiDian(t).Add(line.Substring(0, k), line)
+            Next
+            Return True
+        Catch ex As Exception
+            Return CannotRead(t, ex)
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The first sheet of an .xlsx file: column A the headword, column B its definition. Rows
+    ''' without a headword are skipped, and a repeated headword keeps its first entry.
+    ''' </summary>
+    Function ReadExcelFromResources(ByVal t As Integer) As Boolean
+        Try
+            Using stream As FileStream = File.OpenRead(DataDir & FilePath(t)), reader = ExcelDataReader.ExcelReaderFactory.CreateOpenXmlReader(stream)
+                While reader.Read()
+                    Dim key As String = Convert.ToString(reader.GetValue(0))
+                    If key <> "" AndAlso Not ZiDian(t).ContainsKey(key) Then ZiDian(t).Add(key, key & "：" & Convert.ToString(reader.GetValue(1)))
+                End While
+            End Using
+            Return True
+        Catch ex As Exception
+            Return CannotRead(t, ex)
+        End Try
+    End Function
+
+    Function CannotRead(ByVal t As Integer, ByVal ex As Exception) As Boolean
+        MsgBox("無法讀取字典文件" & DataDir & FilePath(t) & "，錯誤信息是：" & ex.Message)
+        Return False
+    End Function
+
     Public Sub UpdateCTP(Content As String)
 
         Dim SelText As String = Content

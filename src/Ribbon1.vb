@@ -21,6 +21,7 @@ Public Class Ribbon1
 
     Public Sub Ribbon_Load(ByVal ribbonUI As IRibbonUI)
         Me.ribbon = ribbonUI
+        ChangeLabel()
     End Sub
 
     ''' <summary>
