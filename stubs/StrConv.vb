@@ -4,6 +4,8 @@ Imports System.Runtime.InteropServices
 
 Module ChineseStrConv
     Private Const OpenCC As String = "libopencc.so.1.1"
+    ' Opening a converter loads its dictionaries, so each is opened once and kept until the end.
+    Private ReadOnly Converters As New Dictionary(Of String, IntPtr)
 
     <DllImport(OpenCC)> Private Function opencc_open(configFileName As String) As IntPtr
     End Function
@@ -25,11 +27,13 @@ Module ChineseStrConv
             Case VbStrConv.SimplifiedChinese : config = "t2s.json"
             Case Else : Return Strings.StrConv(str, Conversion, LocaleID)
         End Select
-        Dim converter As IntPtr = opencc_open(config)
-        Dim converted As IntPtr = opencc_convert_utf8(converter, str, New IntPtr(-1))
+        If Not Converters.ContainsKey(config) Then
+            Converters(config) = opencc_open(config)
+            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() opencc_close(Converters(config))
+        End If
+        Dim converted As IntPtr = opencc_convert_utf8(Converters(config), str, New IntPtr(-1))
         ' Mono's ANSI strings are UTF-8, as OpenCC's are.
         StrConv = Marshal.PtrToStringAnsi(converted)
         opencc_convert_utf8_free(converted)
-        opencc_close(converter)
     End Function
 End Module
