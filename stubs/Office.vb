@@ -37,7 +37,7 @@ Namespace Microsoft.Office.Core
 
         Public ReadOnly Control As Control
 
-        Public Sub New(id As String, tag As String, control As Control)
+        Friend Sub New(id As String, tag As String, control As Control)
             Me.Id = id
             Me.Tag = tag
             Me.Control = control
