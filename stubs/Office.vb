@@ -94,10 +94,7 @@ Namespace Microsoft.Office.Tools
             host.Controls.SetChildIndex(Frame, 1)
         End Sub
 
-        Public Property Width As Integer
-            Get
-                Return Frame.Width
-            End Get
+        Public WriteOnly Property Width As Integer
             Set(value As Integer)
                 Frame.Width = value
             End Set

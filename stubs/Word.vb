@@ -20,10 +20,7 @@ Namespace Microsoft.Office.Interop.Word
             ActiveWindow = New Window(Me)
         End Sub
 
-        Public Property StatusBar As String
-            Get
-                Return ActiveWindow.Status.Text
-            End Get
+        Public WriteOnly Property StatusBar As String
             Set(value As String)
                 ActiveWindow.Status.Text = value
             End Set
