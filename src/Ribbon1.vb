@@ -85,9 +85,9 @@ Public Class Ribbon1
     End Sub
 
     Public Sub CloseInfo(ByVal control As IRibbonControl)
-        ' The pane at this index must still be open, because the slot is Nothing once it has been
-        ' closed.
+        ' The slot is Nothing when the pane was never opened or is closed already: nothing to close.
         T = control.Tag
+        If CtpArray(T) Is Nothing Then Exit Sub
         CtpArray(T).Dispose()
         CtpArray(T) = Nothing
         EnableTooltips()

@@ -127,6 +127,8 @@ Public Class AddInTests
         ' What the pane's own close button does.
         CtpArray(0).Visible = False
         Assert.Null(CtpArray(0))
+        ' Its ribbon close button then has nothing to close.
+        Click("CloseInfo0")
         Click("ShowInfo0")
         Assert.True(CtpArray(0).Visible)
     End Sub
