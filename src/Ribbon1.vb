@@ -113,7 +113,8 @@ Public Class Ribbon1
         For j = 0 To InfoForm.Length - 1
             If Not InfoForm(j) Is Nothing Then
                 Dim DefaultFont As Font = InfoForm(j).RichTextBox.Font
-                Dim newfont As New Font(DefaultFont.FontFamily, DefaultFont.Size - 2, DefaultFont.Style)
+                ' A font needs a size above zero, so the panel stops shrinking at 1 point.
+                Dim newfont As New Font(DefaultFont.FontFamily, Math.Max(DefaultFont.Size - 2, 1), DefaultFont.Style)
                 InfoForm(j).RichTextBox.Font = newfont
                 WriteConfig("defaultfontsize", CStr(newfont.Size))
             End If
