@@ -35,6 +35,7 @@ Public Class Ribbon1
         If CtpArray(Index).Visible = False Then
             CtpArray(Index).Dispose()
             CtpArray(Index) = Nothing
+            EnableTooltips()
             Trace.WriteLine(Date.Now & Index)
         End If
     End Sub
