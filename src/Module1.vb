@@ -127,7 +127,7 @@ Module Module1 'module 类似静态类
             Dim regAlphabet As String = "[a-zA-Z]+"
             Dim regNumber As String = "[0-9]+"
             Dim regPunctuation As String = "[\p{P}\p{S}]+"
-            Dim regNonCJKChars As String = "[\p{C}&&[^\p{IsCJKUnifiedIdeographs}]]+"
+            Dim regNonCJKChars As String = "[\p{C}-[\p{Cs}\p{IsCJKUnifiedIdeographs}]]+"
             Dim regCommonPunctuation As String = "[\p{IsCJKSymbolsandPunctuation}]+"
             Dim regNewLine As String = "[\r\s\t]+"
 
@@ -205,7 +205,7 @@ Module Module1 'module 类似静态类
             Dim RemovedNumber As String
             Dim CtpSegment As String = ""
             Dim regNumber As String = "[0-9]+"
-            Dim regNonCJKChars As String = "[\p{C}&&[^\p{IsCJKUnifiedIdeographs}]]+"
+            Dim regNonCJKChars As String = "[\p{C}-[\p{Cs}\p{IsCJKUnifiedIdeographs}]]+"
             Dim regNewLine As String = "[\r\s\t]+"
             Dim regPunctuation As String = "[\p{P}\p{S}]+"
             Dim regCommonPunctuation As String = "[\p{IsCJKSymbolsandPunctuation}]+"
