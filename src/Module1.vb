@@ -445,8 +445,7 @@ Module Module1 'module 类似静态类
         ReDim CtpArray(length - 1)
         ReDim InfoForm(length - 1)
         For i = 0 To length - 1
-            Dim Ziidian As New Dictionary(Of String, String)
-            ZiDian.Add(Ziidian)
+            ZiDian.Add(New Dictionary(Of String, String))
         Next
     End Sub
 
