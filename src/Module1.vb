@@ -263,17 +263,16 @@ Module Module1 'module 类似静态类
         ' 遍历文本，找到每个制表符，并将其后的一个字设置为新的字体
         Dim startIndex As Integer = -1
         Dim length As Integer = 0
-        Dim sb As StringBuilder = New StringBuilder(InfoForm(t).RichTextBox.Text)
-        Dim textArray As String = sb.ToString
+        Dim text As String = InfoForm(t).RichTextBox.Text
         With InfoForm(t).RichTextBox
             .SuspendLayout()
-            For i As Integer = 0 To textArray.Length - 1
-                If textArray(i) = ControlChars.Tab Then
+            For i As Integer = 0 To text.Length - 1
+                If text(i) = ControlChars.Tab Then
                     startIndex = i + 1
-                    If startIndex < textArray.Length Then
+                    If startIndex < text.Length Then
                         ' A surrogate pair spans two UTF-16 units, so the selection must cover
                         ' both or the glyph would be split.
-                        length = If(Char.IsSurrogatePair(textArray, startIndex), 2, 1)
+                        length = If(Char.IsSurrogatePair(text, startIndex), 2, 1)
                     End If
                 End If
                 If startIndex <> -1 AndAlso length > 0 Then
@@ -286,11 +285,11 @@ Module Module1 'module 类似静态类
                 End If
             Next
             If IsShuowen Then
-                For i As Integer = 0 To textArray.Length - 1
-                    If textArray(i) = "]" Then
+                For i As Integer = 0 To text.Length - 1
+                    If text(i) = "]" Then
                         startIndex = i + 1
-                        If startIndex < textArray.Length Then
-                            length = If(Char.IsSurrogatePair(textArray, startIndex), 2, 1)
+                        If startIndex < text.Length Then
+                            length = If(Char.IsSurrogatePair(text, startIndex), 2, 1)
                         End If
                     End If
                     If startIndex <> -1 AndAlso length > 0 Then
