@@ -121,7 +121,6 @@ Module Module1 'module 类似静态类
 
     Public Sub UpdateCTP(Content As String)
 
-        Dim SelText As String = Content
         Dim ret As String
         If DelNoneChinese = "1" Then
             Dim regAlphabet As String = "[a-zA-Z]+"
@@ -131,7 +130,7 @@ Module Module1 'module 类似静态类
             Dim regCommonPunctuation As String = "[\p{IsCJKSymbolsandPunctuation}]+"
             Dim regNewLine As String = "[\r\s\t]+"
 
-            ret = System.Text.RegularExpressions.Regex.Replace(SelText, regAlphabet, "")
+            ret = System.Text.RegularExpressions.Regex.Replace(Content, regAlphabet, "")
             ret = System.Text.RegularExpressions.Regex.Replace(ret, regNumber, "")
             ret = System.Text.RegularExpressions.Regex.Replace(ret, regPunctuation, "")
             ret = System.Text.RegularExpressions.Regex.Replace(ret, regNonCJKChars, "")
@@ -139,7 +138,7 @@ Module Module1 'module 类似静态类
             ' \s also removes ordinary spaces, not just line breaks.
             ret = System.Text.RegularExpressions.Regex.Replace(ret, regNewLine, "") '换行
         Else
-            ret = SelText
+            ret = Content
         End If
 
         ' 使用 StringInfo 类来按字符（包括多字节字符）进行拆分
