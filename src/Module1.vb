@@ -143,7 +143,7 @@ Module Module1 'module 类似静态类
 
         ' 使用 StringInfo 类来按字符（包括多字节字符）进行拆分
         Dim stringInfo As New StringInfo(ret)
-        Dim a(FilePath.Count - 1 + 1) As String
+        Dim a(FilePath.Count) As String
         ' 将分割后的元素放入数组长度
         Dim i As Integer
         Dim t As Integer = CtpArray.Length
