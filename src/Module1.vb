@@ -9,7 +9,7 @@ Module Module1 'module 类似静态类
     ''' Each maps a character or word to its entry text.
     ''' </summary>
     Public ZiDian As New List(Of Dictionary(Of String, String))
-    Public FLAG As Boolean = False
+    Public DataLoaded As Boolean = False
     Public SelText As String = ""
     Public DataDir As String '字典路径
     Public DicofSelect As New Dictionary(Of String, String)
@@ -46,7 +46,7 @@ Module Module1 'module 类似静态类
 
         '选择目录，读取文件
         If ZiDian(t).Count > 0 Then
-            FLAG = True
+            DataLoaded = True
             Return True
         End If
 
@@ -57,7 +57,7 @@ Module Module1 'module 类似静态类
             If FileExtension(t) = ".txt" Then
                 If ReadTxtFromResources(t) = True Then
                     Globals.ThisAddIn.MyWord.StatusBar = FileName(t) & "數據加載已完成！"
-                    FLAG = True
+                    DataLoaded = True
                     Return True
                 Else
                     Return False
@@ -65,7 +65,7 @@ Module Module1 'module 类似静态类
             ElseIf FileExtension(t) = ".xlsx" Then
                 If ReadExcelFromResources(t) = True Then
                     Globals.ThisAddIn.MyWord.StatusBar = FileName(t) & "數據加載已完成！"
-                    FLAG = True
+                    DataLoaded = True
                     Return True
                 Else
                     Return False

@@ -186,7 +186,7 @@ Public Class Ribbon1
                 CtpArray(i) = Nothing
             End If
         Next
-        FLAG = False
+        DataLoaded = False
     End Sub
     ''' <summary>
     ''' Resource names are matched case-insensitively. Nothing is returned when none matches.

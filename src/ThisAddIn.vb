@@ -20,7 +20,7 @@ Public Class ThisAddIn
     End Sub
 
     Private Sub Application_WindowSelectionChange(Sel As Microsoft.Office.Interop.Word.Selection) Handles Application.WindowSelectionChange
-        If FLAG Then UpdateCTP(Sel.Text)
+        If DataLoaded Then UpdateCTP(Sel.Text)
     End Sub
 
     Public Function CreateRibbonExtensibilityObject() As Microsoft.Office.Core.IRibbonExtensibility
