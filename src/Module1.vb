@@ -370,7 +370,6 @@ Module Module1 'module 类似静态类
         '   lpFileName ：要写的INI文件的全路径和文件名
 
         Dim p As String, r As Boolean
-        p = Space(1000)
         ' The value is passed NUL-terminated to the ANSI Win32 call.
         p = value & Chr(0)
         r = WritePrivateProfileString(section, key, p, filename)
